@@ -912,9 +912,9 @@ Public Class EET10
 						' other mode, then the sale time as yyMMddHHmm. The first two BKP groups
 						' follow, each turned from hex into a 10-digit decimal padded with zeros;
 						' Substring(9, 8) skips the dash after group one. For example, group
-						' "0000000a" becomes "0000000010". The last part is 100 * Celkem with
-						' separators removed.
-						_QRstr = " 21" & IIf(_Rezim = 0, "0", "1") & DT.ToString("yyMMddHHmm") & Convert.ToInt64(Left(_BKP, 8), 16).ToString.PadLeft(10, "0") & Convert.ToInt64(_BKP.Substring(9, 8), 16).ToString.PadLeft(10, "0") & CDec(100 * Celkem).ToString.Replace(".", "").Replace(",", "").Trim
+						' "0000000a" becomes "0000000010". The last part is 100 * Celkem as a whole number,
+						' so 1234.5 gives 123450.
+						_QRstr = " 21" & IIf(_Rezim = 0, "0", "1") & DT.ToString("yyMMddHHmm") & Convert.ToInt64(Left(_BKP, 8), 16).ToString.PadLeft(10, "0") & Convert.ToInt64(_BKP.Substring(9, 8), 16).ToString.PadLeft(10, "0") & Decimal.Round(100 * Celkem).ToString.Replace(".", "").Replace(",", "").Trim
 
 						_Duvera = IIf(ResponseTrusted, "Ano", "Ne")
 						_EEToutOff = _oHL.dat_prij

@@ -54,8 +54,4 @@ Namespace GARMERIA.WebReference
         base16
     End Enum
     
-    '''<remarks/>
-    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.6.1055.0")>  _
-    Public Delegate Sub OdeslaniTrzbyCompletedEventHandler(ByVal sender As Object, ByVal e As OdeslaniTrzbyCompletedEventArgs)
-    
 End Namespace

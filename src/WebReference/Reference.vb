@@ -49,7 +49,9 @@ Namespace GARMERIA.WebReference
             If (Me._creator Is Nothing) Then
                 Return MyBase.GetWebRequest(uri)
             Else
-                Return Me._creator.Create(uri)
+                Dim request = Me._creator.Create(uri)
+                request.Timeout = Me.Timeout
+                Return request
             End If
         End Function
         
