@@ -12,6 +12,7 @@ Public Class StandInsFixture
     Private ReadOnly _servers As StandIns.HttpServer()
 
     Public Sub New()
+        IO.File.Delete(LogPath)
         With My.MySettings.Default
             .Item("EET_cz_etrzby_www_EETService") = EetUrl
             .Item("AcceptAllRequests") = True
