@@ -982,7 +982,7 @@ Public Class EETXP
                 _FIK = _oPol.fik
                 ' QR payload: a space, "21", a mode digit (0 for Rezim 0, otherwise 1), the sale
                 ' time as yyMMddHHmm, the first two BKP groups read as hex and written as 10-digit
-                ' decimals, then the amount times 100 as a whole number (1234.5 gives 123450). A group "0000ffff"
+                ' decimals, then 100 times the amount as a whole number. A group "0000ffff"
                 ' becomes "0000065535"; the largest, "ffffffff", is 4294967295 and fills all 10
                 ' digits. Substring(9, 8) skips the hyphen after the first group.
                 _QRstr = " 21" + IIf(_Rezim = 0, "0", "1") + lDatDokl.ToString("yyMMddHHmm") +
