@@ -83,12 +83,13 @@ Namespace Rebex.Net
         End Class
 
         Public Function Create(uri As Uri) As WebRequest Implements IWebRequestCreate.Create
-            Dim request = CType(HttpCreator.Create(uri), HttpWebRequest)
-            request.KeepAlive = False
             ' Mono's TLS stops at 1.2, so there a connection that allows only 1.3 cannot be made.
             If Settings.SslAllowedVersions = TlsVersion.TLS13 AndAlso Type.GetType("Mono.Runtime") IsNot Nothing Then
                 Throw New NotSupportedException("TLS 1.3 is not supported by this runtime.")
             End If
+            Dim request = CType(HttpCreator.Create(uri), HttpWebRequest)
+            ' A new connection for every request, so each one is made with the current settings.
+            request.KeepAlive = False
             ServicePointManager.SecurityProtocol = CType(Settings.SslAllowedVersions, SecurityProtocolType)
             request.Proxy = Nothing
             If Not String.IsNullOrEmpty(Proxy.Host) Then
