@@ -114,6 +114,10 @@ Namespace Rebex.Net
             Public Shadows Function IsBypassed(destination As Uri) As Boolean Implements IWebProxy.IsBypassed
                 Return False
             End Function
+
+            Public Shadows Function GetProxy(destination As Uri) As Uri Implements IWebProxy.GetProxy
+                Return Address
+            End Function
         End Class
 
         Private Function ValidateServerCertificate(sender As Object, certificate As X509Certificate, chain As X509Chain, errors As SslPolicyErrors) As Boolean
