@@ -691,7 +691,7 @@ Public Class EET10
 
 		' Does nothing without a QR text or a size. Only "&" is escaped in the query.
 		If _QRstr = "" Or lRozmer = "" Then Exit Sub
-		webClient.DownloadFile("https://chart.googleapis.com/chart?cht=qr&chs=" & lRozmer & "&chl=" & _QRstr.Replace("&", "%26"), Sb)
+		webClient.DownloadFile(My.Settings.QRChartUrl & "?cht=qr&chs=" & lRozmer & "&chl=" & _QRstr.Replace("&", "%26"), Sb)
 	End Sub
 	Public Function Trzba(ByVal luuid As String, ByVal prvni As Boolean, ByVal CisDokl As String, ByVal DatDokl As String, ByVal DatPosl As String, ByVal Celkem As Decimal,
 		  ByVal lZakl_DPH0 As Decimal, ByVal lZakl_DPH1 As Decimal, ByVal lDPH1 As Decimal, ByVal lZakl_DPH2 As Decimal, ByVal lDPH2 As Decimal,

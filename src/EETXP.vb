@@ -773,7 +773,7 @@ Public Class EETXP
         If _QRstr = "" Or lRozmer = "" Then Exit Sub
         ' "&" is encoded so the QR text stays inside the chl parameter. The QR string is sent to
         ' the Google chart service to render the image.
-        wc.DownloadFile("https://chart.googleapis.com/chart?cht=qr&chs=" & lRozmer & "&chl=" & _QRstr.Replace("&", "%26"), Sb)
+        wc.DownloadFile(My.Settings.QRChartUrl & "?cht=qr&chs=" & lRozmer & "&chl=" & _QRstr.Replace("&", "%26"), Sb)
     End Sub
 
     Public Function Trzba(luuid As String, prvni As Boolean, CisDokl As String, DatDokl As String, DatPosl As String,

@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Starts the EET and VIES stand-ins once and points the library's settings at them, as a host
+''' Starts the EET, VIES and chart stand-ins once and points the library's settings at them, as a host
 ''' program's .config does (Mono's test host reads no .config for application settings).
 ''' </summary>
 Public Class StandInsFixture
@@ -19,6 +19,7 @@ Public Class StandInsFixture
             .Item("AcceptAllAnswers") = True
             .Item("LogOn") = True
             .Item("LogPath") = LogPath
+            .Item("QRChartUrl") = "http://127.0.0.1:" & StandIns.Program.ChartPort & "/chart"
         End With
         GARMERIA.Properties.Settings.Default.Item("eu_europa_ec_checkVatService") = "http://127.0.0.1:" & StandIns.Program.ViesPort & "/taxation_customs/vies/services/checkVatService"
         _servers = StandIns.Program.StartAll()

@@ -71,6 +71,14 @@ Namespace My
                 Return CType(Me("LogLevel"), Global.Rebex.LogLevel)
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
+         Global.System.Configuration.DefaultSettingValueAttribute("https://chart.googleapis.com/chart")>
+        Public ReadOnly Property QRChartUrl() As String
+            Get
+                Return CType(Me("QRChartUrl"), String)
+            End Get
+        End Property
     End Class
 
     <Global.Microsoft.VisualBasic.HideModuleNameAttribute()>

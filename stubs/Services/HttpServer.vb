@@ -1,4 +1,4 @@
-' Part of the stand-ins for the EET and VIES services: a small HTTP/1.1 server on 127.0.0.1, over
+' Part of the stand-ins for the EET, VIES and chart services: a small HTTP/1.1 server on 127.0.0.1, over
 ' TLS when it is given a certificate. One request per connection.
 Imports System.IO
 Imports System.Net
@@ -14,12 +14,20 @@ Namespace StandIns
     ''' <summary>Answers a request body; status is 200 unless the handler sets another.</summary>
     Public Delegate Function RequestHandler(body As String, ByRef status As Integer) As String
 
+    ''' <summary>Answers a request's target (path and query) and body with bytes; status is 200 and the
+    ''' content type XML unless the handler sets others.</summary>
+    Public Delegate Function ResourceHandler(target As String, body As String, ByRef status As Integer, ByRef contentType As String) As Byte()
+
     Public Class HttpServer
         Private ReadOnly _listener As TcpListener
         Private ReadOnly _certificate As X509Certificate2
-        Private ReadOnly _handler As RequestHandler
+        Private ReadOnly _handler As ResourceHandler
 
         Public Sub New(port As Integer, certificate As X509Certificate2, handler As RequestHandler)
+            Me.New(port, certificate, Function(target As String, body As String, ByRef status As Integer, ByRef contentType As String) Encoding.UTF8.GetBytes(handler(body, status)))
+        End Sub
+
+        Public Sub New(port As Integer, certificate As X509Certificate2, handler As ResourceHandler)
             _listener = New TcpListener(IPAddress.Loopback, port)
             _certificate = certificate
             _handler = handler
@@ -69,10 +77,10 @@ Namespace StandIns
                         If n = 0 Then Exit While
                         read += n
                     End While
-                    Dim status = 200
-                    Dim answer = Encoding.UTF8.GetBytes(_handler(Encoding.UTF8.GetString(body, 0, read), status))
-                    Write(stream, String.Format("HTTP/1.1 {0} {1}{2}Content-Type: text/xml; charset=utf-8{2}Content-Length: {3}{2}Connection: close{2}{2}",
-                                                status, If(status = 200, "OK", "Internal Server Error"), vbCrLf, answer.Length))
+                    Dim status = 200, contentType = "text/xml; charset=utf-8"
+                    Dim answer = _handler(head.Split(" "c)(1), Encoding.UTF8.GetString(body, 0, read), status, contentType)
+                    Write(stream, String.Format("HTTP/1.1 {0} {1}{2}Content-Type: {4}{2}Content-Length: {3}{2}Connection: close{2}{2}",
+                                                status, If(status = 200, "OK", "Internal Server Error"), vbCrLf, answer.Length, contentType))
                     stream.Write(answer, 0, answer.Length)
                     stream.Flush()
                 Catch ex As Exception
