@@ -89,7 +89,7 @@ Namespace StandIns
             End Using
         End Sub
 
-        Private Shared Function ReadHead(stream As Stream) As String
+        Public Shared Function ReadHead(stream As Stream) As String
             Dim head As New StringBuilder
             While Not head.ToString().EndsWith(vbCrLf & vbCrLf)
                 Dim b = stream.ReadByte()
