@@ -687,11 +687,12 @@ Public Class EET10
 	End Function
 
 	Public Sub QRFile(ByVal lRozmer As String, ByVal Sb As String)
-		Dim webClient = New WebClient()
+		Using webClient = New WebClient()
 
-		' Does nothing without a QR text or a size. Only "&" is escaped in the query.
-		If _QRstr = "" Or lRozmer = "" Then Exit Sub
-		webClient.DownloadFile(My.Settings.QRChartUrl & "?cht=qr&chs=" & lRozmer & "&chl=" & _QRstr.Replace("&", "%26"), Sb)
+			' Does nothing without a QR text or a size. Only "&" is escaped in the query.
+			If _QRstr = "" Or lRozmer = "" Then Exit Sub
+			webClient.DownloadFile(My.Settings.QRChartUrl & "?cht=qr&chs=" & lRozmer & "&chl=" & _QRstr.Replace("&", "%26"), Sb)
+		End Using
 	End Sub
 	Public Function Trzba(ByVal luuid As String, ByVal prvni As Boolean, ByVal CisDokl As String, ByVal DatDokl As String, ByVal DatPosl As String, ByVal Celkem As Decimal,
 		  ByVal lZakl_DPH0 As Decimal, ByVal lZakl_DPH1 As Decimal, ByVal lDPH1 As Decimal, ByVal lZakl_DPH2 As Decimal, ByVal lDPH2 As Decimal,
@@ -809,6 +810,7 @@ Public Class EET10
 			' culture. The layout is DIC|IDProvoz|IDPokl|CisDokl|date|total.
 			_PKPPlain = _DIC & "|" & IDProvoz & "|" & _idpokl & "|" & CisDokl & "|" & DT.ToString("yyyy-MM-ddTHH:mm:sszzz") + "|" + Celkem.ToString("F2", System.Globalization.CultureInfo.InvariantCulture).Trim
 			_QRstr = ""
+			_oHL = Nothing
 
 			' _locker is already held here, so the unlocked CryptoSync is called instead of
 			' Crypto.

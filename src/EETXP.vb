@@ -768,12 +768,13 @@ Public Class EETXP
     ''' Pomocná metoda pro uložení QR kódu.
     ''' </summary>
     Public Sub QRFile(lRozmer As String, Sb As String)
-        Dim wc As New System.Net.WebClient
-        ' Writes no file until a sale has succeeded, since only the success branch fills _QRstr.
-        If _QRstr = "" Or lRozmer = "" Then Exit Sub
-        ' "&" is encoded so the QR text stays inside the chl parameter. The QR string is sent to
-        ' the Google chart service to render the image.
-        wc.DownloadFile(My.Settings.QRChartUrl & "?cht=qr&chs=" & lRozmer & "&chl=" & _QRstr.Replace("&", "%26"), Sb)
+        Using wc As New System.Net.WebClient
+            ' Writes no file until a sale has succeeded, since only the success branch fills _QRstr.
+            If _QRstr = "" Or lRozmer = "" Then Exit Sub
+            ' "&" is encoded so the QR text stays inside the chl parameter. The QR string is sent to
+            ' the Google chart service to render the image.
+            wc.DownloadFile(My.Settings.QRChartUrl & "?cht=qr&chs=" & lRozmer & "&chl=" & _QRstr.Replace("&", "%26"), Sb)
+        End Using
     End Sub
 
     Public Function Trzba(luuid As String, prvni As Boolean, CisDokl As String, DatDokl As String, DatPosl As String,
@@ -882,6 +883,7 @@ Public Class EETXP
             ' Cleared first, so a failed or rejected sale leaves no QR string. Only the success
             ' branch sets it again.
             _QRstr = ""
+            _oHL = Nothing
             Str = CryptoSync(PKPPlain)
             If Str <> "0" Then
                 Vysl = 1
@@ -971,9 +973,11 @@ Public Class EETXP
                 ' On rejection Vysl carries the server's error code and _ChText its first text.
                 _Vysl = _oCH.kod
                 _oVar = lvar
-                For I = 0 To _oVar.Length - 1
-                    _Varovani = _Varovani + IIf(_Varovani.Length > 0, ", ", "") + _oVar(I).Text(0).ToString
-                Next
+                If _oVar IsNot Nothing Then
+                    For I = 0 To _oVar.Length - 1
+                        _Varovani = _Varovani + IIf(_Varovani.Length > 0, ", ", "") + _oVar(I).Text(0).ToString
+                    Next
+                End If
 
             Else 'Success
                 _oPol = CType(Objekt, OdpovedPotvrzeniType)
@@ -992,9 +996,11 @@ Public Class EETXP
                 _EEToutOff = _oHL.dat_prij
                 _EETout = _oHL.dat_prij
                 _Varovani = ""
-                For I = 0 To _oVar.Length - 1
-                    _Varovani = _Varovani + IIf(_Varovani.Length > 0, ", ", "") + _oVar(I).Text(0).ToString
-                Next
+                If _oVar IsNot Nothing Then
+                    For I = 0 To _oVar.Length - 1
+                        _Varovani = _Varovani + IIf(_Varovani.Length > 0, ", ", "") + _oVar(I).Text(0).ToString
+                    Next
+                End If
                 _ChText = ""
                 _Vysl = 0
             End If

@@ -77,7 +77,7 @@ Public Module XmlSigner
 
         'Add security header
         Dim security As XmlElement = doc.CreateElement("wss", "Security", STR_SOAPSEC_NS)
-        security.SetAttribute("MustUnderstand", STR_SOAP_NS, "1")
+        security.SetAttribute("mustUnderstand", STR_SOAP_NS, "1")
         security.AppendChild(xmlSignature)
 
         Dim header As XmlElement = TryCast(doc.DocumentElement.SelectSingleNode("//soap:Header", nsmgr), XmlElement)
@@ -87,7 +87,7 @@ Public Module XmlSigner
         End If
 
         header.AppendChild(security)
-        doc.DocumentElement.PrependChild(doc.ImportNode(header, True))
+        If header.ParentNode Is Nothing Then doc.DocumentElement.PrependChild(header)
         If TypeOf doc.FirstChild Is XmlDeclaration Then
             doc.RemoveChild(doc.FirstChild)
         End If
