@@ -1,5 +1,4 @@
 using System;
-using Microsoft.VisualBasic.CompilerServices;
 
 namespace GARMERIA
 {
@@ -47,7 +46,7 @@ namespace GARMERIA
             get
             {
                 // Returns the bool as text, "True" or "False".
-                return Conversions.ToString(Platny);
+                return Platny.ToString();
             }
         }
         public int TimeOut
@@ -96,14 +95,11 @@ namespace GARMERIA
             }
             catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex);
-                Exception exception = ex;
-                Vyjimka = exception;
+                Vyjimka = ex;
                 // After a failure the earlier validity, name and address stay unchanged; callers
                 // should check for -1 first.
-                Chyba = "Communication error: " + exception.Message;
+                Chyba = "Communication error: " + ex.Message;
                 result = -1;
-                ProjectData.ClearProjectError();
             }
 
             return result;
