@@ -2,7 +2,7 @@ Namespace GARMERIA
 Class VerifyingXmlTextReader
 
     Public Shared Function Create(ByVal input As Xml.XmlReader, ByVal soapDO As SoapDataObject) As Xml.XmlReader
-        Dim nodeType = input.MoveToContent()
+        input.MoveToContent()
         Dim xmlString = input.ReadOuterXml()
         If String.IsNullOrWhiteSpace(xmlString) Then
             Throw New Xml.XmlException("XML has no content.")
@@ -19,7 +19,7 @@ Class VerifyingXmlTextReader
         Dim serverCert = XmlSigner.GetCertificate(doc)
 
         'Verify certificate
-        Dim validCert = If(CBool(Config.AcceptAllAnswers), True, serverCert IsNot Nothing AndAlso serverCert.Verify())
+        Dim validCert = If(Config.AcceptAllAnswers, True, serverCert IsNot Nothing AndAlso serverCert.Verify())
 
         Dim responseTrusted = If(serverCert IsNot Nothing, XmlSigner.VerifyXml(doc, serverCert), False)
 

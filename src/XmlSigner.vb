@@ -122,8 +122,7 @@ Public Module XmlSigner
         If sigNode Is Nothing Then
             Return False
         End If
-        Dim SignatureElement = sigNode
-        signed.LoadXml(CType(SignatureElement, XmlElement))
+        signed.LoadXml(CType(sigNode, XmlElement))
         Return signed.CheckSignature(cert.PublicKey.Key)
     End Function
 
@@ -150,7 +149,7 @@ Friend Class SignedXmlWithId
         If idElem Is Nothing Then
             Dim nsmgr As New XmlNamespaceManager(doc.NameTable)
             nsmgr.AddNamespace("wsu", WsuNs)
-            idElem = TryCast(doc.SelectSingleNode(Convert.ToString("//*[@wsu:Id=""") & id + """]", nsmgr), XmlElement)
+            idElem = TryCast(doc.SelectSingleNode("//*[@wsu:Id=""" & id & """]", nsmgr), XmlElement)
         End If
         Return idElem
     End Function
