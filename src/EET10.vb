@@ -14,7 +14,7 @@ Public Class EET10
 	Private _os As String = "OS: "
 	Private _eetVer As String = "3.1"
 
-	'Værdie skal nastavit uživatel aplikace:
+	'Hodnoty musí nastavit uživatel aplikace:
 	Private _IDProvoz As Integer = 1
 	Private _idpokl As String = ""
 	Private _Overeni As Boolean = False 'overeni
@@ -585,13 +585,13 @@ Public Class EET10
 			If _PoprCrypto Then InitCertificateSync()
 
 			'Vypocet BKP kodu
-			Dim uvod As Byte() = Encoding.UTF8.GetBytes(lData)
+			Dim data As Byte() = Encoding.UTF8.GetBytes(lData)
 
 			' PKP is the RSA SHA-256 signature of the UTF-8 text. BKP is the SHA-1 of that
 			' signature as 40 hex digits.
-			Dim BezCrypt As Byte() = _rsa256.SignData(uvod, "SHA256")
+			Dim signature As Byte() = _rsa256.SignData(data, "SHA256")
 
-			Dim hash1 As Byte() = _sha1Obj.ComputeHash(BezCrypt)
+			Dim hash1 As Byte() = _sha1Obj.ComputeHash(signature)
 
 			'Computes the hex value for each byte in the hash value, and add this value to a string
 			Dim hash1s As String = ""
@@ -602,7 +602,7 @@ Public Class EET10
 			' The 40 hex digits are split into five groups of 8 joined by dashes, for example
 			' aaaaaaaa-bbbbbbbb-cccccccc-dddddddd-eeeeeeee.
 			_BKP = Left(hash1s, 8) & "-" & hash1s.Substring(8, 8) & "-" & hash1s.Substring(16, 8) & "-" & hash1s.Substring(24, 8) & "-" & hash1s.Substring(32, 8)
-			_pkp = Convert.ToBase64String(BezCrypt)
+			_pkp = Convert.ToBase64String(signature)
 
 		Catch ex As Exception
 			_Exception = ex
@@ -709,7 +709,7 @@ Public Class EET10
 			Dim lRetVal As String
 			Dim lIsTimeOut As Boolean = False
 			Dim lVysl As Integer = 0
-			Dim bkpfp As String = ""
+			Dim cryptoResult As String = ""
 
 			' Clears the previous results so they cannot be read as the outcome of this call.
 			If Not _JeTo10 Then
@@ -748,8 +748,8 @@ Public Class EET10
 				If String.IsNullOrEmpty(DatPosl) Then
 					.dat_odesl = Now.ToString("yyyy-MM-ddTHH:mm:sszzz")
 				ElseIf _DTtoOffset Then
-					Dim ex As DateTime = DatPosl
-					.dat_odesl = ex.ToString("yyyy-MM-ddTHH:mm:sszzz")
+					Dim datOdesl As DateTime = DatPosl
+					.dat_odesl = datOdesl.ToString("yyyy-MM-ddTHH:mm:sszzz")
 				Else
 					.dat_odesl = DatPosl
 				End If
@@ -814,9 +814,9 @@ Public Class EET10
 
 			' _locker is already held here, so the unlocked CryptoSync is called instead of
 			' Crypto.
-			bkpfp = CryptoSync(PKPPlain)
+			cryptoResult = CryptoSync(PKPPlain)
 
-			If bkpfp <> "0" Then
+			If cryptoResult <> "0" Then
 				lVysl = 1
 			Else
 				With tK
@@ -860,7 +860,7 @@ Public Class EET10
 					_EETout = ""
 					_EEToutOff = Nothing
 					_Vysl = -3
-					_ChText = bkpfp
+					_ChText = cryptoResult
 				ElseIf lVysl = 2 Then
 					_oPol = Nothing
 					_oCH = Nothing

@@ -583,32 +583,32 @@ Public Class EETXP
             Throw New InvalidOperationException("Certificate credentials (e.g. path/password) is not set.")
         End If
 
-        Dim X5091 As X509Certificate2
+        Dim cert As X509Certificate2
         ' A store name wins over bytes, and bytes win over a file path, whatever else is set.
         If _CertName <> "" Then
-            X5091 = CertificateLoader.FromStore(_CertName, _storeLocation)
+            cert = CertificateLoader.FromStore(_CertName, _storeLocation)
         Else
             If _CertByte IsNot Nothing Then
-                X5091 = CertificateLoader.FromBytes(_CertByte, _CertHeslo, _storeLocation)
+                cert = CertificateLoader.FromBytes(_CertByte, _CertHeslo, _storeLocation)
             Else
-                X5091 = CertificateLoader.FromFile(_CertCesta, _CertHeslo, _storeLocation)
+                cert = CertificateLoader.FromFile(_CertCesta, _CertHeslo, _storeLocation)
             End If
         End If
 
         Try
             ' Fails with "Bad certificate." when the private key is missing, is not RSA, or cannot
             ' be exported with its private part.
-            Dim rsapr As RSACryptoServiceProvider = CType(X5091.PrivateKey, RSACryptoServiceProvider)
+            Dim rsapr As RSACryptoServiceProvider = CType(cert.PrivateKey, RSACryptoServiceProvider)
             _rsa256.ImportParameters(rsapr.ExportParameters(True)) 'soukromý klíč
         Catch ex As Exception
             _Exception = ex
             Throw New Exception("Bad certificate.", ex)
         End Try
 
-        _certb64 = Convert.ToBase64String(X5091.RawData)
-        _CertExp = X5091.GetExpirationDateString
+        _certb64 = Convert.ToBase64String(cert.RawData)
+        _CertExp = cert.GetExpirationDateString
 
-        eetSer.SigningCertificate = X5091
+        eetSer.SigningCertificate = cert
 
         ' Cleared only after a full load, so a failed load is retried on the next signing.
         _PoprCrypto = False
@@ -646,10 +646,10 @@ Public Class EETXP
             ' PKP is the RSA signature over SHA-256 of the UTF-8 text. BKP is the SHA-1 of that
             ' signature, not of the text. Changing the encoding or any character of the input
             ' changes both codes.
-            Dim hash() As Byte = _rsa256.SignData(data, "SHA256") 'podpis
+            Dim signature() As Byte = _rsa256.SignData(data, "SHA256") 'podpis
             Dim hex As String = ""
 
-            For Each b As Byte In _sha1Obj.ComputeHash(hash) 'v SHA1
+            For Each b As Byte In _sha1Obj.ComputeHash(signature) 'v SHA1
                 hex &= b.ToString("x2")
             Next
 
@@ -657,7 +657,7 @@ Public Class EETXP
             ' "aaaaaaaa-bbbbbbbb-cccccccc-dddddddd-eeeeeeee".
             _BKP = Left(hex, 8) & "-" & hex.Substring(8, 8) & "-" & hex.Substring(16, 8) & "-" & hex.Substring(24, 8) & "-" & hex.Substring(32, 8)
 
-            _pkp = Convert.ToBase64String(hash)
+            _pkp = Convert.ToBase64String(signature)
         Catch ex As Exception
             _Exception = ex
             _BKP = ""
@@ -782,12 +782,12 @@ Public Class EETXP
                 lPou_DPH1 As Decimal, lPou_DPH2 As Decimal, lPou_DPH3 As Decimal, lCest_DPH As Decimal, lUrc_Cerp As Decimal, lCerp_Zuct As Decimal) As String
 
         Using (_locker.GetLock())
-            Dim tr As New TrzbaHlavickaType
-            Dim tz As New TrzbaDataType
-            Dim tk As New TrzbaKontrolniKodyType
+            Dim tH As New TrzbaHlavickaType
+            Dim tD As New TrzbaDataType
+            Dim tK As New TrzbaKontrolniKodyType
             Dim lvar() As OdpovedVarovaniType
 
-            Dim Ref = False, Vysl = 0, Str = ""
+            Dim lIsTimeOut = False, lVysl = 0, cryptoResult = ""
             Dim dat As Date
             Dim lDatDokl As DateTimeOffset
             LogXP("Entering Trzba.")
@@ -811,15 +811,15 @@ Public Class EETXP
             If luuid = "" Then luuid = Guid.NewGuid.ToString
             _UUID = luuid
 
-            With tr
+            With tH
                 .prvni_zaslani = prvni
                 .uuid_zpravy = luuid
                 If String.IsNullOrEmpty(DatPosl) Then
                     .dat_odesl = Now.ToString("yyyy-MM-ddTHH:mm:sszzz")
                 Else
                     If _DTtoOffset Then
-                        Dim zz = CDate(DatPosl)
-                        .dat_odesl = zz.ToString("yyyy-MM-ddTHH:mm:sszzz")
+                        Dim datOdesl = CDate(DatPosl)
+                        .dat_odesl = datOdesl.ToString("yyyy-MM-ddTHH:mm:sszzz")
                     Else
                         .dat_odesl = CDate(DatPosl)
                     End If
@@ -833,7 +833,7 @@ Public Class EETXP
                 .overeniSpecified = Overeni
             End With
 
-            With tz
+            With tD
                 .id_provoz = IDProvoz
                 .id_pokl = _idpokl
                 .dic_popl = _DIC
@@ -876,7 +876,7 @@ Public Class EETXP
                 .cerp_zuctSpecified = lCerp_Zuct <> 0
             End With
 
-            ' Built from the same values and formats as tz: the "|" separator, field order, offset
+            ' Built from the same values and formats as tD: the "|" separator, field order, offset
             ' date format and two-decimal invariant amount. This keeps the signed text in line
             ' with the record sent.
             _PKPPlain = _DIC & "|" & IDProvoz & "|" & _idpokl & "|" & CisDokl & "|" & lDatDokl.ToString("yyyy-MM-ddTHH:mm:sszzz") & "|" & Celkem.ToString("F2", Globalization.CultureInfo.InvariantCulture).Trim
@@ -884,13 +884,13 @@ Public Class EETXP
             ' branch sets it again.
             _QRstr = ""
             _oHL = Nothing
-            Str = CryptoSync(PKPPlain)
-            If Str <> "0" Then
-                Vysl = 1
+            cryptoResult = CryptoSync(PKPPlain)
+            If cryptoResult <> "0" Then
+                lVysl = 1
             Else
 
 
-                With tk
+                With tK
                     .bkp = New BkpElementType
                     .pkp = New PkpElementType
                     .pkp.Text = New String(0) {_pkp}
@@ -903,7 +903,7 @@ Public Class EETXP
                     eetSer.SoapDO.Clear()
 
                     LogXP("Calling OdeslaniTrzby.")
-                    _oHL = eetSer.OdeslaniTrzby(tr, tz, tk, Objekt, lvar)
+                    _oHL = eetSer.OdeslaniTrzby(tH, tD, tK, Objekt, lvar)
                     LogXP("Return from OdeslaniTrzby.")
 
                 Catch ex As Exception ' gen. exception
@@ -914,9 +914,9 @@ Public Class EETXP
                     If (webExc IsNot Nothing AndAlso (webExc.Status = WebExceptionStatus.Timeout OrElse
                         webExc.Status = WebExceptionStatus.RequestCanceled)) Then
 
-                        Ref = True
+                        lIsTimeOut = True
                     Else
-                        Vysl = 2
+                        lVysl = 2
                         _ChText = "Communication error: " & GetExceptionMessage(ex)
                     End If
                 End Try
@@ -926,7 +926,7 @@ Public Class EETXP
             ' error, -1 a timeout or cancelled request. A rejection gives the server's error code,
             ' and success gives 0. Every branch resets the response fields, so nothing from an
             ' earlier sale survives.
-            If Vysl = 1 Then 'sign 
+            If lVysl = 1 Then 'sign 
                 _oPol = Nothing
                 _oCH = Nothing
                 _oVar = Nothing
@@ -936,9 +936,9 @@ Public Class EETXP
                 _EETout = ""
                 _EEToutOff = Nothing
                 _Vysl = -3
-                _ChText = Str
+                _ChText = cryptoResult
 
-            ElseIf Vysl = 2 Then 'komunikace
+            ElseIf lVysl = 2 Then 'komunikace
                 _oPol = Nothing
                 _oCH = Nothing
                 _oVar = Nothing
@@ -949,7 +949,7 @@ Public Class EETXP
                 _EEToutOff = Nothing
                 _Vysl = -2
 
-            ElseIf Ref Then 'timeout
+            ElseIf lIsTimeOut Then 'timeout
                 _oPol = Nothing
                 _oCH = Nothing
                 _oVar = Nothing
