@@ -556,9 +556,9 @@ Public Class EETXP
         If Not String.IsNullOrEmpty(proxyHost) Then
             creator.Proxy.Host = proxyHost
             creator.Proxy.ProxyType = ProxyType.HttpConnect
+            ' A port of zero or less keeps the proxy's current port.
             If proxyPort > 0 Then
-                ' A port of zero or less keeps the proxy's current port.
-                creator.Proxy.Port = IIf(proxyPort > 0, proxyPort, 80)
+                creator.Proxy.Port = proxyPort
             End If
             ' Credentials are set only with a user name; a password alone is ignored.
             If Not String.IsNullOrEmpty(proxyUser) Then
